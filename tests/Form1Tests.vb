@@ -1,0 +1,68 @@
+Imports Xunit
+
+''' <summary>Form1, the simpler manager, created as its Sub Main creates it.</summary>
+Public Class Form1Tests
+    Inherits DisplayTest
+
+    Private Const WM_CLOSE As Integer = &H10
+    Private manager As Form1
+    Private list As ListView
+
+    Private Sub ShowManager()
+        manager = Show(Of Form1)()
+        list = manager.Controls.OfType(Of ListView)().Single()
+    End Sub
+
+    Private Function Click(text As String) As String
+        Return MessageOf(Sub() manager.Controls.OfType(Of Button)().Single(Function(b) b.Text = text).PerformClick())
+    End Function
+
+    <Fact>
+    Public Sub ListsEveryWindowAndRefreshes()
+        OpenWindow("tbm first")
+        ShowManager()
+        Assert.Contains("tbm first", Titles(list))
+        OpenWindow("tbm second")
+        Assert.DoesNotContain("tbm second", Titles(list))
+        Click("Refresh List")
+        Assert.Contains("tbm second", Titles(list))
+    End Sub
+
+    <Fact>
+    Public Sub SearchKeepsTitlesHoldingTheTextIgnoringCase()
+        OpenWindow("tbm Alpha one")
+        OpenWindow("tbm beta two")
+        ShowManager()
+        Dim search = manager.Controls.OfType(Of TextBox)().Single()
+        Dim all = Titles(list)
+        search.Text = "ALPHA"
+        Assert.Equal({"tbm Alpha one"}, Titles(list))
+        search.Text = "no such window"
+        Assert.Empty(Titles(list))
+        search.Text = ""
+        Assert.Equal(all, Titles(list))
+        Assert.Contains("tbm beta two", all)
+    End Sub
+
+    <Fact>
+    Public Sub ActivateBringsTheSelectedWindowForward()
+        Dim target = OpenWindow("tbm lower")
+        OpenWindow("tbm upper")
+        ShowManager()
+        Assert.Equal(": Please select a window to activate.", Click("Activate Window"))
+        Pick(list, "tbm lower")
+        Click("Activate Window")
+        Assert.Equal(target, Windows().Last().Value)
+    End Sub
+
+    <Fact>
+    Public Sub CloseSelectedPostsWmClose()
+        Dim target = OpenWindow("tbm closing")
+        ShowManager()
+        Assert.Equal(": Please select a window to close.", Click("Close Selected"))
+        Pick(list, "tbm closing")
+        Click("Close Selected")
+        Pump(3000, Function() Not IsWindow(target))
+        Assert.False(IsWindow(target))
+    End Sub
+End Class
