@@ -195,6 +195,7 @@ int ShowWindow(Window w, int command) {
 static int close_message(Window w, int msg) {
     if (msg != WM_CLOSE) return 0; /* WM_GETICON: an X window has no icon handle */
     XEvent e;
+    begin();
     memset(&e, 0, sizeof e);
     e.xclient.type = ClientMessage;
     e.xclient.window = w;
@@ -202,7 +203,6 @@ static int close_message(Window w, int msg) {
     e.xclient.format = 32;
     e.xclient.data.l[0] = atom("WM_DELETE_WINDOW");
     e.xclient.data.l[1] = CurrentTime;
-    begin();
     XSendEvent(dpy, w, False, NoEventMask, &e);
     return end(1);
 }
