@@ -27,6 +27,7 @@ Public MustInherit Class DisplayTest
     Declare Function IsZoomed Lib "user32" (hWnd As IntPtr) As Boolean
     Declare Function ShowWindow Lib "user32" (hWnd As IntPtr, nCmdShow As Integer) As Boolean
     Declare Function SetForegroundWindow Lib "user32" (hWnd As IntPtr) As Boolean
+    Protected Const WM_CLOSE As Integer = &H10
     Declare Function PostMessage Lib "user32" (hWnd As IntPtr, msg As Integer, wParam As IntPtr, lParam As IntPtr) As Boolean
 
     Protected Shared ReadOnly LayoutFile As String = Path.Combine(Application.StartupPath, "layout.txt")

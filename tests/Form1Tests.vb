@@ -4,7 +4,6 @@ Imports Xunit
 Public Class Form1Tests
     Inherits DisplayTest
 
-    Private Const WM_CLOSE As Integer = &H10
     Private manager As Form1
     Private list As ListView
 

@@ -7,7 +7,6 @@ Imports Xunit
 Public Class TaskbarTests
     Inherits DisplayTest
 
-    Private Const WM_CLOSE As Integer = &H10
     Private taskbar As Frm_taskbar
     Private list As ListView
 
