@@ -118,18 +118,20 @@ Public Class Form1
             If Not String.IsNullOrEmpty(windowTitle) Then
                 Dim icon = GetWindowIcon(hWnd) ' get icon from window handle
                 If icon IsNot Nothing Then
-                    imageList.Images.Add(windowTitle, icon) ' add icon to imagelist
+                    imageList.Images.Add(hWnd.ToString(), icon) ' add icon to imagelist
+                    icon.Dispose() ' the image list keeps its own copy
                 End If
 
                 Dim item = New ListViewItem(windowTitle)
-                If imageList.Images.ContainsKey(windowTitle) Then
-                    item.ImageKey = windowTitle ' associate icon with item
+                item.Name = hWnd.ToString()
+                If imageList.Images.ContainsKey(item.Name) Then
+                    item.ImageKey = item.Name ' associate icon with item
                 End If
                 lstTaskbarContents.Items.Add(item)
                 allItems.Add(item)
-                ' Handles are keyed by title, so a later window with the same title replaces the
-                ' earlier handle. Both list rows then act on that later window.
-                windowHandles(windowTitle) = hWnd
+                ' Handles are keyed by the item's name, the handle's own number, so windows with the
+                ' same title each keep their own row.
+                windowHandles(item.Name) = hWnd
             End If
         End If
         Return True
@@ -141,11 +143,10 @@ Public Class Form1
             hIcon = GetClassLongPtr(hWnd, GCL_HICONSM)
         End If
         If hIcon <> IntPtr.Zero Then
-            ' The icon is cloned before the handle is destroyed, so the returned icon does not
-            ' rely on hIcon.
+            ' The icon is cloned, so the returned icon does not rely on hIcon. The class owns
+            ' hIcon, so it is not destroyed here.
             Dim ico As Icon = Icon.FromHandle(hIcon)
             Dim clonedIcon As Icon = DirectCast(ico.Clone(), Icon)
-            DestroyIcon(hIcon)
             Return clonedIcon
         End If
         Return Nothing
@@ -154,11 +155,11 @@ Public Class Form1
     Private Sub ActivateSelectedWindow(ByVal sender As Object, ByVal e As EventArgs)
         If lstTaskbarContents.SelectedItems.Count > 0 Then
             ' Only the first selected row is acted on.
-            Dim selectedTitle As String = lstTaskbarContents.SelectedItems(0).Text
-            If windowHandles.ContainsKey(selectedTitle) Then
+            Dim selectedKey As String = lstTaskbarContents.SelectedItems(0).Name
+            If windowHandles.ContainsKey(selectedKey) Then
                 ' Windows may refuse to bring another process's window to the front, and the
                 ' result is not checked.
-                SetForegroundWindow(windowHandles(selectedTitle))
+                SetForegroundWindow(windowHandles(selectedKey))
             End If
         Else
             MessageBox.Show("Please select a window to activate.")
@@ -167,11 +168,11 @@ Public Class Form1
 
     Private Sub CloseSelectedWindow(ByVal sender As Object, ByVal e As EventArgs)
         If lstTaskbarContents.SelectedItems.Count > 0 Then
-            Dim selectedTitle As String = lstTaskbarContents.SelectedItems(0).Text
-            If windowHandles.ContainsKey(selectedTitle) Then
+            Dim selectedKey As String = lstTaskbarContents.SelectedItems(0).Name
+            If windowHandles.ContainsKey(selectedKey) Then
                 ' PostMessage returns without waiting, and the target window may ignore the close
                 ' request or ask the user first.
-                PostMessage(windowHandles(selectedTitle), WM_CLOSE, IntPtr.Zero, IntPtr.Zero) ' close window
+                PostMessage(windowHandles(selectedKey), WM_CLOSE, IntPtr.Zero, IntPtr.Zero) ' close window
             End If
         Else
             MessageBox.Show("Please select a window to close.")

@@ -398,7 +398,7 @@ Public Class Frm_taskbar
         Dim issueList As New List(Of String)
 
         Try
-            Using reader As New StreamReader(FrmV_layoutFilePath, System.Text.Encoding.UTF8)
+            Using reader As New StreamReader(FrmV_layoutFilePath, System.Text.Encoding.Default)
                 While Not reader.EndOfStream
                     Dim line As String = reader.ReadLine()
                     If String.IsNullOrWhiteSpace(line) Then Continue While
@@ -476,7 +476,7 @@ Public Class Frm_taskbar
                 Me.Label1.Text = $"Restored {restoredCount} windows"
 
                 ' Only show message if there were issues
-                If notFoundCount > 0 OrElse issueList.Count > restoredCount Then
+                If notFoundCount > 0 OrElse issueList.Count > 0 Then
                     Dim message As String = $"Successfully restored {restoredCount} window(s).{vbCrLf}"
                     If notFoundCount > 0 Then
                         message &= $"{vbCrLf}{notFoundCount} window(s) not found (may be closed)."

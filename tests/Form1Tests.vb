@@ -16,6 +16,12 @@ Public Class Form1Tests
         Return MessageOf(Sub() manager.Controls.OfType(Of Button)().Single(Function(b) b.Text = text).PerformClick())
     End Function
 
+    ''' <summary>Selects the first row with this title; windows with one title have a row each.</summary>
+    Private Sub PickFirst(title As String)
+        list.SelectedItems.Clear()
+        list.Items.Cast(Of ListViewItem)().First(Function(i) i.Text = title).Selected = True
+    End Sub
+
     <Fact>
     Public Sub ListsEveryWindowAndRefreshes()
         OpenWindow("tbm first")
@@ -47,21 +53,28 @@ Public Class Form1Tests
     Public Sub ActivateBringsTheSelectedWindowForward()
         Dim target = OpenWindow("tbm lower")
         OpenWindow("tbm upper")
+        Dim twin = OpenWindow("tbm twin")
+        OpenWindow("tbm twin")
         ShowManager()
         Assert.Equal(": Please select a window to activate.", Click("Activate Window"))
         Pick(list, "tbm lower")
         Click("Activate Window")
         Assert.Equal(target, Windows().Last().Value)
+        PickFirst("tbm twin")
+        Click("Activate Window")
+        Assert.Equal(twin, Windows().Last().Value)
     End Sub
 
     <Fact>
     Public Sub CloseSelectedPostsWmClose()
         Dim target = OpenWindow("tbm closing")
+        Dim twin = OpenWindow("tbm closing")
         ShowManager()
         Assert.Equal(": Please select a window to close.", Click("Close Selected"))
-        Pick(list, "tbm closing")
+        PickFirst("tbm closing")
         Click("Close Selected")
         Pump(3000, Function() Not IsWindow(target))
         Assert.False(IsWindow(target))
+        Assert.True(IsWindow(twin))
     End Sub
 End Class

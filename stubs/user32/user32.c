@@ -111,18 +111,20 @@ int IsZoomed(Window w) { begin(); return end(zoomed(w)); }
 
 int GetWindowText(Window w, char *text, int max) {
     Atom actual; int format; unsigned long n = 0, after; unsigned char *data = NULL;
-    char *name = NULL;
+    XTextProperty name = {0}; char **list = NULL; int count = 0;
     if (max <= 0) return 0;
     text[0] = 0;
     begin();
     if (XGetWindowProperty(dpy, w, atom("_NET_WM_NAME"), 0, 1024, False, atom("UTF8_STRING"),
                            &actual, &format, &n, &after, &data) == Success && data && n > 0) {
         strncat(text, (char *)data, max - 1);
-    } else if (XFetchName(dpy, w, &name) && name) {
-        strncat(text, name, max - 1);
+    } else if (XGetWMName(dpy, w, &name) && name.value                 /* WM_NAME may be Latin-1 */
+               && Xutf8TextPropertyToTextList(dpy, &name, &list, &count) >= Success && count > 0) {
+        strncat(text, list[0], max - 1);
     }
     if (data) XFree(data);
-    if (name) XFree(name);
+    if (name.value) XFree(name.value);
+    if (list) XFreeStringList(list);
     end(1);
     return (int)strlen(text);
 }
