@@ -36,10 +36,6 @@ Public Class Form1
     Private Shared Function GetClassLong64(ByVal hWnd As IntPtr, ByVal nIndex As Integer) As IntPtr
     End Function
 
-    <DllImport("user32.dll", EntryPoint:="DestroyIcon", SetLastError:=True)>
-    Private Shared Function DestroyIcon(ByVal hIcon As IntPtr) As Boolean
-    End Function
-
     ''' <summary>
     ''' GetClassLongPtr is not exported by the 32-bit user32, so 32-bit processes must call
     ''' GetClassLong instead. IntPtr.Size is 4 there and 8 in a 64-bit process.

@@ -224,7 +224,6 @@ int PostMessage(Window w, int msg, intptr_t wparam, intptr_t lparam) {
 int GetClassLong(Window w, int index) { (void)w; (void)index; return 0; }
 intptr_t GetClassLongPtr(Window w, int index) { (void)w; (void)index; return 0; }
 intptr_t GetClassLongPtrW(Window w, int index) { (void)w; (void)index; return 0; }
-int DestroyIcon(intptr_t icon) { (void)icon; return 1; }
 
 void keybd_event(unsigned char vk, unsigned char scan, unsigned int flags, uintptr_t extra) {
     (void)scan; (void)extra;
