@@ -141,9 +141,7 @@ Public Class Form1
         If hIcon <> IntPtr.Zero Then
             ' The icon is cloned, so the returned icon does not rely on hIcon. The class owns
             ' hIcon, so it is not destroyed here.
-            Dim ico As Icon = Icon.FromHandle(hIcon)
-            Dim clonedIcon As Icon = DirectCast(ico.Clone(), Icon)
-            Return clonedIcon
+            Return DirectCast(Icon.FromHandle(hIcon).Clone(), Icon)
         End If
         Return Nothing
     End Function
